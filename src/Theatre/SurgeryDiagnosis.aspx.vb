@@ -121,7 +121,7 @@ Partial Class Theatre_SurgeryDiagnosis
                             If DtDiag.Rows.Count > 0 Then
                                 ' An inpatient visit uses the IP diagnosis lookup. Any other value
                                 ' uses the OP lookup.
-                                If Request(" ipop") = "IP" Then
+                                If Request("ipop") = "IP" Then
                                     _DtDiagnosis = New TheaterBLL().GetIPDiagnosis(Request("Patid"), DtDiag.Rows(0)("OPN_KEY"), DtDiag.Rows(0)("VSC_SLNO"), DtDiag.Rows(0)("DO_CODE"), Session("HoCode"))
                                 Else
                                     _DtDiagnosis = New TheaterBLL().GetOPDiagnosis(Request("Patid"), DtDiag.Rows(0)("OPN_KEY"), DtDiag.Rows(0)("VSC_SLNO"), DtDiag.Rows(0)("DO_CODE"), Session("HoCode"))
