@@ -4,7 +4,8 @@
 set -euo pipefail
 cd "$(dirname "$0")"
 rm -rf run/testdb
-PGDATA=$PWD/run/testdb source ./start.sh
+export PGDATA=$PWD/run/testdb
+source ./start.sh
 trap stop EXIT
 status=0
 dotnet test tests -nologo 2>&1 | tee run/test.log || status=$?
