@@ -32,7 +32,7 @@ fi
 runuser -u postgres -- $PGBIN/pg_ctl -D "$PGDATA" -w -l "$PGDATA/server.log" \
     -o "-p $PGPORT -c listen_addresses=127.0.0.1 -k $PGDATA" start >/dev/null
 psql -d postgres -tAc "SELECT 1 FROM pg_database WHERE datname = 'cas'" | grep -q 1 || createdb cas
-psql -q -f src/App_Data/schema.sql
+PGOPTIONS=--client-min-messages=warning psql -q -f src/App_Data/schema.sql
 
 # The host compiles the page's markup with vbnc, which stubs/ hands on to the .NET SDK.
 PATH=$ROOT/stubs:$PATH fastcgi-mono-server4 /applications=/:$ROOT/src/ /socket=tcp:127.0.0.1:9071 \

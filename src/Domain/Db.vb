@@ -12,7 +12,7 @@ Namespace Cylaza.Mediware.CAS.Domain
             Using cn As New NpgsqlConnection(ConfigurationManager.ConnectionStrings("CAS").ConnectionString),
                   cmd As New NpgsqlCommand(sql, cn)
                 For i As Integer = 0 To values.Length - 1
-                    cmd.Parameters.AddWithValue("p" & i, values(i))
+                    cmd.Parameters.AddWithValue("p" & i, If(values(i), DBNull.Value))
                 Next
                 Dim dt As New DataTable
                 Call New NpgsqlDataAdapter(cmd).Fill(dt)
