@@ -29,11 +29,42 @@ Public Class Site
         Html = client.GetStringAsync(url).Result
     End Sub
 
-    ''' <summary>The form's fields as a browser posts them: inputs by value, lists by selection.</summary>
+    ''' <summary>
+    ''' Posts the form back as a browser does, with the fields given as name, value pairs changed:
+    ''' __EVENTTARGET for a button, name.x and name.y for an image button.
+    ''' </summary>
+    Public Sub Post(ByVal ParamArray changes() As String)
+        Dim form = Fields()
+        For i As Integer = 0 To changes.Length - 1 Step 2
+            form(changes(i)) = changes(i + 1)
+        Next
+        Html = client.PostAsync(url, New FormUrlEncodedContent(form)).Result.Content.ReadAsStringAsync().Result
+    End Sub
+
+    Public Sub Click(ByVal imageButton As String)
+        Post(imageButton & ".x", "4", imageButton & ".y", "4")
+    End Sub
+
+    ''' <summary>Fills the footer and presses its OK, copying the code into hidDiagCode as SugeryDiagnosis.js does.</summary>
+    Public Sub Add(ByVal name As String, ByVal code As String, ByVal level As String, Optional ByVal type As String = "1")
+        Dim footer = Regex.Match(Html, "name=""(RptDiagnosis\$ctl\d+\$)txtdiagname""").Groups(1).Value
+        Post(footer & "txtdiagname", name, footer & "txticdcode", code, footer & "hidDiagCode", code,
+             footer & "cmbDiagLevel", level, footer & "cmbDiagType", type, footer & "imgDiagAdd.x", "4", footer & "imgDiagAdd.y", "4")
+    End Sub
+
+    ''' <summary>The message that the page shows with ShowError, or "".</summary>
+    Public Function Message() As String
+        Return Regex.Match(Html, "ShowError\('\w+','([^']*)'\)").Groups(1).Value.Trim()
+    End Function
+
+    ''' <summary>The form's fields: inputs by value, lists by selection.</summary>
     Public Function Fields() As Dictionary(Of String, String)
         Dim result As New Dictionary(Of String, String)
-        For Each m As Match In Regex.Matches(Html, "<input (?:[^>]*? )?name=""([^""]+)""[^>]*? type=""(?:hidden|text)""(?: value=""([^""]*)"")?")
-            result(m.Groups(1).Value) = WebUtility.HtmlDecode(m.Groups(2).Value)
+        For Each input As Match In Regex.Matches(Html, "<input [^>]*>")
+            Dim attribute = Function(name As String) Regex.Match(input.Value, " " & name & "=""([^""]*)""").Groups(1).Value
+            If attribute("type") = "hidden" OrElse attribute("type") = "text" Then
+                result(attribute("name")) = WebUtility.HtmlDecode(attribute("value"))
+            End If
         Next
         For Each m As Match In Regex.Matches(Html, "<select name=""([^""]+)"".*?<option selected=""selected"" value=""([^""]*)""", RegexOptions.Singleline)
             result(m.Groups(1).Value) = m.Groups(2).Value

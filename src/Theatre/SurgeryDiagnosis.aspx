@@ -57,6 +57,7 @@
                        <div id="divrepeater" runat="server" style="height: 100%;color:black;overflow:auto;  box-sizing: border-box;">
             <asp:Repeater ID="RptDiagnosis" runat="server">
                     <HeaderTemplate>
+                    <table>
                     </HeaderTemplate>
                     <ItemTemplate>
                     <tr>
