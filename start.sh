@@ -1,7 +1,7 @@
 #!/usr/bin/env bash
 # Installs what is missing, builds, starts PostgreSQL (its data in run/pgdata, or $PGDATA) and the
 # host on 127.0.0.1, and prints the start page's address. Run, it serves until Ctrl-C; sourced
-# (by test.sh), it leaves them running and `stop` stops them.
+# (by test.sh), what it started stops when that script exits.
 set -euo pipefail
 cd "$(dirname "${BASH_SOURCE[0]}")"
 ROOT=$PWD RUN=$PWD/run PGDATA=${PGDATA:-$PWD/run/pgdata} PGBIN=/usr/lib/postgresql/15/bin
@@ -17,10 +17,10 @@ cp node_modules/jquery-ui/dist/jquery-ui.min.js node_modules/jquery-ui/dist/them
 dotnet build src/App.vbproj -nologo -v q
 
 stop() {
-    [ -f "$RUN/fcgi.pid" ] && kill "$(cat "$RUN/fcgi.pid")" 2>/dev/null; rm -f "$RUN/fcgi.pid"
-    [ -f "$RUN/nginx.pid" ] && kill "$(cat "$RUN/nginx.pid")" 2>/dev/null
+    kill $(cat "$RUN/fcgi.pid" "$RUN/nginx.pid" 2>/dev/null) 2>/dev/null || true
     runuser -u postgres -- $PGBIN/pg_ctl -D "$PGDATA" -m fast stop >/dev/null 2>&1 || true
 }
+trap stop EXIT
 
 # PostgreSQL runs as the user postgres, who must reach the data folder.
 d=$RUN; until [ "$d" = / ]; do chmod o+x "$d"; d=$(dirname "$d"); done
@@ -43,6 +43,5 @@ for i in $(seq 60); do curl -sf -o /dev/null http://127.0.0.1:8071/index.html &&
 echo "Start page: http://127.0.0.1:8071/index.html?SrCode=<code>&SrSlno=<line>&SlNo=<line>"
 
 if [ "${BASH_SOURCE[0]}" = "$0" ]; then
-    trap stop EXIT
     wait
 fi

@@ -6,7 +6,6 @@ cd "$(dirname "$0")"
 rm -rf run/testdb
 export PGDATA=$PWD/run/testdb
 source ./start.sh
-trap stop EXIT
 status=0
 dotnet test tests -nologo 2>&1 | tee run/test.log || status=$?
 sed -n 's/.*Failed: *\([0-9]*\), Passed: *\([0-9]*\),.*/\2 passed, \1 failed/p' run/test.log

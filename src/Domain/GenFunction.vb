@@ -6,9 +6,9 @@ Namespace Cylaza.Mediware.CAS.Domain
     Public Class GenFunction
         ''' <summary>
         ''' Runs the script in the browser once the page, or its UpdatePanel, is back from the
-        ''' server. The page passes False with its errors and True otherwise; both run the same way.
+        ''' server. The page passes the flag False with its errors and True otherwise; both run the same way.
         ''' </summary>
-        Public Sub RunScript(ByVal page As Page, ByVal script As String, ByVal afterSave As Boolean)
+        Public Sub RunScript(ByVal page As Page, ByVal script As String, ByVal flag As Boolean)
             ScriptManager.RegisterStartupScript(page, page.GetType(), script, script, True)
         End Sub
 
