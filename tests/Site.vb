@@ -57,8 +57,8 @@ Public Class Site
         Return Regex.Match(Html, "ShowError\('\w+','([^']*)'\)").Groups(1).Value.Trim()
     End Function
 
-    ''' <summary>The form's fields: inputs by value, lists by selection.</summary>
-    Public Function Fields() As Dictionary(Of String, String)
+    ''' <summary>The form's fields: inputs by value, lists by selection; disabled lists, which a browser does not post, on request.</summary>
+    Public Function Fields(Optional ByVal withDisabled As Boolean = False) As Dictionary(Of String, String)
         Dim result As New Dictionary(Of String, String)
         For Each input As Match In Regex.Matches(Html, "<input [^>]*>")
             Dim attribute = Function(name As String) Regex.Match(input.Value, " " & name & "=""([^""]*)""").Groups(1).Value
@@ -66,15 +66,15 @@ Public Class Site
                 result(attribute("name")) = WebUtility.HtmlDecode(attribute("value"))
             End If
         Next
-        For Each m As Match In Regex.Matches(Html, "<select name=""([^""]+)"".*?<option selected=""selected"" value=""([^""]*)""", RegexOptions.Singleline)
-            result(m.Groups(1).Value) = m.Groups(2).Value
+        For Each m As Match In Regex.Matches(Html, "<select name=""([^""]+)""( disabled)?.*?<option selected=""selected"" value=""([^""]*)""", RegexOptions.Singleline)
+            If withDisabled OrElse Not m.Groups(2).Success Then result(m.Groups(1).Value) = m.Groups(3).Value
         Next
         Return result
     End Function
 
     ''' <summary>The listed rows as "code level type", in their order.</summary>
     Public Function Rows() As List(Of String)
-        Dim f = Fields()
+        Dim f = Fields(True)
         Return (From m As Match In Regex.Matches(Html, "name=""(RptDiagnosis\$ctl\d+\$)hiDiagName""")
                 Let p = m.Groups(1).Value
                 Select f(p & "hidDiagCode") & " " & f(p & "cmbDiagLevel") & " " & f(p & "cmbDiagType")).ToList()
