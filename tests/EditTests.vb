@@ -73,9 +73,11 @@ Public Class EditTests
     Public Sub AnItemCommandsErrorIsLoggedNotShown()
         Dim log = IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "../../../../src/App_Data/Error.log")
         Dim before = If(IO.File.Exists(log), IO.File.ReadAllText(log).Length, 0)
-        Dim page = Open("DE2", "A01", "1")
-        page.Click("RptDiagnosis$ctl01$imgDiagDelete")
-        Assert.Empty(page.Rows())
+        ' Opened from a theatre booking without SrCode, an add fails on the missing request code.
+        Site.Sql("INSERT INTO surgery_diagnosis VALUES ('DE2', 1, 702, 'A01', 'Typhoid', '10', 1, 2)")
+        Dim page As New Site
+        page.Open("Tbslno=702&SlNo=1")
+        page.Add("Zoster", "B02", "2")
         Assert.Equal("", page.Message())
         Assert.Contains("Method : RptDiagnosis_ItemCommand , Exception: ", IO.File.ReadAllText(log).Substring(before))
     End Sub

@@ -81,8 +81,8 @@ Partial Class Theatre_SurgeryDiagnosis
                             newRow("DiagnosisLevel") = row.Item("sdn_primary")
                             newRow("DiagnosisType") = row.Item("sdn_report")
                             newRow("SrCode") = Request("SrCode")
-                            ' Loaded rows get an empty item serial. Edit and delete find rows by
-                            ' comparing this value with the command argument.
+                            ' Loaded rows get an empty item serial. Edit and delete find items by
+                            ' their position (hidItemSlno), not by this value.
                             newRow("ItemSlno") = ""
                             newRow("Sur_slno") = Request("SlNo")
                             ' Removed must hold a number, because ItemDataBound converts it to
@@ -403,7 +403,7 @@ Partial Class Theatre_SurgeryDiagnosis
                         End With
                         ' When the last item is deleted, this surgery line's rows are dropped from
                         ' the session. The session entry is cleared when no other line remains.
-                        If RptDiagnosis.Items.Count = 0 Then
+                        If RptDiagnosis.Items.Count = 0 AndAlso IsNothing(Session("EnteredData")) = False Then
                             _DtDiagnosis = Session("EnteredData")
                             Dim Row() As DataRow = _DtDiagnosis.Select("[SUR_SLNO] <> '" & slno & "' ")
                             If Row.Count > 0 Then
@@ -422,13 +422,13 @@ Partial Class Theatre_SurgeryDiagnosis
 
                         If RptDiagnosis.Items.Count = 0 Then
                             _genFun.RunScript(Me, "ShowError('Error','Please Add a Diagnosis');", False)
-                            CType(.FindControl("txtdiagname"), HtmlInputText).Focus()
+                            CType(.Controls(.Controls.Count - 1).FindControl("txtdiagname"), HtmlInputText).Focus()
                             Exit Sub
                         End If
                         ' This command never changes the list. It only shows a message, which
                         ' depends on whether the list is empty.
                         _genFun.RunScript(Me, "ShowError('Error','Please Update the Diagnosis');", False)
-                        CType(.FindControl("txtdiagname"), HtmlInputText).Focus()
+                        CType(.Controls(.Controls.Count - 1).FindControl("txtdiagname"), HtmlInputText).Focus()
                         Exit Sub
                     End With
             End Select
