@@ -463,8 +463,6 @@ Partial Class Theatre_SurgeryDiagnosis
     Private Function CheckPrincipleDiagnosis() As Boolean
         Dim nPrinciple As Boolean = False
         For ItemCount As Integer = 0 To RptDiagnosis.Items.Count - 1
-            Dim strDiagnosisLevel As String
-            strDiagnosisLevel = CType(RptDiagnosis.Items(ItemCount).FindControl("cmbDiagLevel"), DropDownList).SelectedValue
             If CType(RptDiagnosis.Items(ItemCount).FindControl("cmbDiagLevel"), DropDownList).SelectedValue = "1" Then
                 nPrinciple = True
                 pCount = pCount + 1
