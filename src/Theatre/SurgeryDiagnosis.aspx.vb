@@ -31,7 +31,7 @@ Partial Class Theatre_SurgeryDiagnosis
                         ' This takes every surgery line under the same request code, not only the
                         ' current line.
                         Dim DRsr() As DataRow = _DtDiagnosis.Select("[SRCODE]='" & Request("SrCode") & "'")
-                        Dim DRTbslno() As DataRow
+                        Dim DRSurSlno() As DataRow
                         If DRsr.Count > 0 Then
                             ' This holds every row for this request code, across all surgery
                             ' lines.
@@ -39,9 +39,9 @@ Partial Class Theatre_SurgeryDiagnosis
                         End If
                         ' All columns are created as strings, so these filters compare text. For
                         ' example, SlNo "1" matches a stored "1" but not "01".
-                        DRTbslno = _DtDiagnosis.Select("[SRCODE]='" & Request("SrCode") & "' And [SUR_SLNO]='" & Request("SlNo") & "' ")
-                        If DRTbslno.Count > 0 Then
-                            Dim DtSelected As DataTable = DRTbslno.CopyToDataTable
+                        DRSurSlno = _DtDiagnosis.Select("[SRCODE]='" & Request("SrCode") & "' And [SUR_SLNO]='" & Request("SlNo") & "' ")
+                        If DRSurSlno.Count > 0 Then
+                            Dim DtSelected As DataTable = DRSurSlno.CopyToDataTable
                             RptDiagnosis.DataSource = DtSelected
                             RptDiagnosis.DataBind()
                             With RptDiagnosis
